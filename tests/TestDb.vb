@@ -16,7 +16,7 @@ Public Module TestDb
             loConn.Open()
             Using loCmd As New NpgsqlCommand(pcSql, loConn)
                 For Each loValue In poValues
-                    loCmd.Parameters.Add(New NpgsqlParameter With {.Value = loValue})
+                    loCmd.Parameters.Add(New NpgsqlParameter With {.Value = If(loValue, DBNull.Value)})
                 Next
                 Using loReader = loCmd.ExecuteReader()
                     While loReader.Read()
