@@ -8,7 +8,7 @@ if [ -z "$(pg_lsclusters -h 2>/dev/null)" ]; then
 fi
 read -r version cluster port _ < <(pg_lsclusters -h | head -1)
 pg_ctlcluster "$version" "$cluster" start 2>/dev/null || true
-psql_admin() { runuser -u postgres -- psql -p "$port" -v ON_ERROR_STOP=1 -qtA "$@"; }
+psql_admin() { (cd / && runuser -u postgres -- psql -p "$port" -v ON_ERROR_STOP=1 -qtA "$@"); }
 [ "$(psql_admin -c "SELECT 1 FROM pg_roles WHERE rolname = 'bfm00300'")" = 1 ] ||
     psql_admin -c "CREATE ROLE bfm00300 LOGIN PASSWORD 'bfm00300'"
 [ "$(psql_admin -c "SELECT 1 FROM pg_database WHERE datname = 'bfm00300'")" = 1 ] ||
