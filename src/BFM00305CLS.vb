@@ -196,8 +196,9 @@ Public Class BFM00305CLS
     End Function
 
     ''' <summary>
-    ''' In edit mode this removes existing stored files and image rows first, then saves the
-    ''' rule, then uploads and inserts each incoming image.
+    ''' In edit mode this removes existing image rows first, then saves the rule, then uploads
+    ''' and inserts each incoming image, and last removes the old stored files. The rows are
+    ''' written in one transaction that commits only when no step recorded an error.
     ''' </summary>
     Protected Overrides Sub R_Saving(poNewEntity As BFM00305DTO, poCRUDMode As R_Common.eCRUDMode)
         Dim R_Db As New R_Db()
@@ -212,6 +213,7 @@ Public Class BFM00305CLS
         Dim loResImage As StorageSetupDTO
         Dim loRtnSave As R_SaveResult
         Dim loDelete As R_StorageCommon.R_DeleteParameter
+        Dim loScope As System.Transactions.TransactionScope
 
         loCmd = R_Db.GetCommand("", 0)
         loParam = R_Db.GetParameter("")
@@ -223,6 +225,7 @@ Public Class BFM00305CLS
         loResImage = New StorageSetupDTO
 
         loRtnSave = New R_SaveResult
+        loScope = New System.Transactions.TransactionScope
         Try
             'Set Connection 
             loConn = R_Db.GetConnection("")
@@ -237,30 +240,9 @@ Public Class BFM00305CLS
                     lc_Stmt = String.Format("SELECT CIMAGE_ID, ORULES_IMAGE, CFILE_EXTENSION, CSTORAGE_ID FROM BFM_FACILITY_RULES_IMAGE WHERE CPROPERTY_ID = '" + EscapeSql(poNewEntity.CPROPERTY_ID) + "' AND CFACILITY_CODE = '" + EscapeSql(poNewEntity.CFACILITY_CODE) + "' AND CRULES_CODE = '" + EscapeSql(poNewEntity.CRULES_CODE) + "' ")
                     loResLst = R_Db.SqlExecObjectQuery(Of BFM00300ImageDTO)(lc_Stmt, loConn, False)
 
-                    If loResLst IsNot Nothing AndAlso loResLst.Count > 0 Then
-                        '[START] Delete Image Rules di Storage Document
-                        loConn.Close()
-                        For Each loResult In loResLst
-                            ' Rows with a blank storage id have no stored file, so only their
-                            ' database row is removed.
-                            If String.IsNullOrWhiteSpace(loResult.CSTORAGE_ID) = False Then
-                                loDelete = New R_StorageCommon.R_DeleteParameter
-                                With loDelete
-                                    .StorageId = loResult.CSTORAGE_ID
-                                    .UserId = poNewEntity.CUSER_ID
-                                End With
-                                R_StorageUtility.DeleteFile(loDelete, "R_StorageConnectionString")
-                            End If
-
-                        Next
-                        loConn.Open()
-
-                        '[END] Delete Image Rules di Storage Document
-                    End If
-
-                    ' Runs only in edit mode, after the stored files are removed. Every image
-                    ' row for the rule is deleted and then rebuilt from ORULE_IMAGES, so the
-                    ' incoming list must hold the full set of images to keep.
+                    ' Runs only in edit mode. Every image row for the rule is deleted and then
+                    ' rebuilt from ORULE_IMAGES, so the incoming list must hold the full set of
+                    ' images to keep.
                     lc_Stmt = String.Format(" DELETE BFM_FACILITY_RULES_IMAGE " + _
                                             " WHERE CPROPERTY_ID = '{0}' " + _
                                             " AND CFACILITY_CODE = '{1}' " + _
@@ -282,7 +264,7 @@ Public Class BFM00305CLS
                 loCmd.CommandText = lc_Stmt
 
                 ' A failure here is recorded but does not stop the image processing. All
-                ' collected errors are thrown together at the end.
+                ' collected errors are thrown together at the end, and nothing is committed.
                 Try
                     R_Db.SqlExecNonQuery(loConn, loCmd, False)
                 Catch ex As Exception
@@ -321,9 +303,9 @@ Public Class BFM00305CLS
                                 ElseIf loResImage.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("google") = True Then
                                     loStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GCS
                                 Else
-                                    ' Any other provider ends the loop. Images already
-                                    ' uploaded and inserted in earlier passes stay in place,
-                                    ' and the outer Catch records the error.
+                                    ' Any other provider ends the loop. Files already
+                                    ' uploaded in earlier passes stay in place, their rows
+                                    ' are rolled back, and the outer Catch records the error.
                                     Throw New Exception("Storage Provider is empty")
                                 End If
 
@@ -411,7 +393,34 @@ Public Class BFM00305CLS
 
                 End If
 
+                ' The old stored files go only once the rule and every image saved without an
+                ' error, so a failed edit keeps them with the rows the rollback restores.
+                If loEx.HasError = False AndAlso loResLst IsNot Nothing AndAlso loResLst.Count > 0 Then
+                    '[START] Delete Image Rules di Storage Document
+                    loConn.Close()
+                    For Each loResult In loResLst
+                        ' Rows with a blank storage id have no stored file, so only their
+                        ' database row is removed.
+                        If String.IsNullOrWhiteSpace(loResult.CSTORAGE_ID) = False Then
+                            loDelete = New R_StorageCommon.R_DeleteParameter
+                            With loDelete
+                                .StorageId = loResult.CSTORAGE_ID
+                                .UserId = poNewEntity.CUSER_ID
+                            End With
+                            R_StorageUtility.DeleteFile(loDelete, "R_StorageConnectionString")
+                        End If
+
+                    Next
+                    loConn.Open()
+
+                    '[END] Delete Image Rules di Storage Document
+                End If
+
             End With
+
+            If loEx.HasError = False Then
+                loScope.Complete()
+            End If
 
         Catch ex As Exception
             loEx.Add(ex)
@@ -423,6 +432,7 @@ Public Class BFM00305CLS
                 loConn.Dispose()
                 loConn = Nothing
             End If
+            loScope.Dispose()
         End Try
 
         If loEx.Haserror Then

@@ -90,6 +90,12 @@ Public Class BFM00305Tests
         Assert.Equal("No running", CStr(Query("SELECT CRULES_DESCRIPTION FROM BFM_FACILITY_RULES WHERE CPROPERTY_ID = $1", lcProperty).Single()(0)))
         Assert.Equal({"C: C"}, StoredImages("Database"))
         Assert.All(loOldIds, Sub(id) Assert.False(File.Exists(StoredFile("Database", id))))
+
+        ' An edit that fails part way leaves the rule, its image rows and their files as they were.
+        Query("UPDATE STORAGE_DATA_SETUP SET CSTORAGE_TYPE = '1', CSTORAGE_PROVIDER_ID = 'dropbox' WHERE CCOMPANY_ID = $1", lcProperty)
+        Assert.Throws(Of R_Exception)(Sub() loCls.R_SaveEntity(Entity("No pets", "D"), eCRUDMode.EditMode))
+        Assert.Equal("No running", CStr(Query("SELECT CRULES_DESCRIPTION FROM BFM_FACILITY_RULES WHERE CPROPERTY_ID = $1", lcProperty).Single()(0)))
+        Assert.Equal({"C: C"}, StoredImages("Database"))
     End Sub
 
     <Fact>
