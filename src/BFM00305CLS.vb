@@ -167,6 +167,7 @@ Public Class BFM00305CLS
             loResult = R_Db.SqlExecObjectQuery(Of BFM00305DTO)(lc_Stmt, conn, False).FirstOrDefault
 
             If Not (loResult Is Nothing) Then
+                conn.Dispose()
                 conn = R_Db.GetConnection("")
                 ' Images belong to the rule code the procedure returned, not to a code taken
                 ' from the request.

@@ -67,6 +67,11 @@ Public Class BFM00305Tests
         Assert.Equal({"A.png S1 2", "B.jpg S2 2"}, loRule.ORULE_IMAGES.OrderBy(Function(i) i.CIMAGE_ID).
             Select(Function(i) $"{i.CIMAGE_ID}{i.CFILE_EXTENSION} {i.CSTORAGE_ID} {i.ORULES_IMAGE.Length}"))
         Assert.Null(loCls.R_GetRecord(New BFM00305DTO With {.CPROPERTY_ID = lcProperty, .CFACILITY_CODE = "GYM", .CLANG_ID = "en"}))
+
+        ' Each display gives its connections back, so displaying again and again never runs out of them.
+        For liDisplay As Integer = 1 To 100
+            loCls.R_GetRecord(New BFM00305DTO With {.CPROPERTY_ID = lcProperty, .CFACILITY_CODE = "POOL", .CLANG_ID = "en"})
+        Next
     End Sub
 
     <Fact>
