@@ -66,13 +66,13 @@ Public Class BFM00305CLS
     Public Function cekEnabledAddEdit(poEntity As BFM00305DTO) As Boolean
         Dim loEx As New R_Exception()
         Dim lcquery As String
-        Dim lccounter As Integer
+        Dim liCounter As Integer
         Dim lbrtn As Boolean = False
-        Dim R_Db As R_Db
+        Dim loDb As R_Db
         Dim loConn As DbConnection
 
-        R_Db = New R_Db()
-        loConn = R_Db.GetConnection("")
+        loDb = New R_Db()
+        loConn = loDb.GetConnection("")
 
         Try
 
@@ -82,9 +82,9 @@ Public Class BFM00305CLS
                                     "WHERE CPROPERTY_ID = '{0}' and CFACILITY_CODE = '{1}'",
                                        EscapeSql(poEntity.CPROPERTY_ID), EscapeSql(poEntity.CFACILITY_CODE))
             ' An empty result becomes 0 through FirstOrDefault, which returns False.
-            lccounter = R_Db.SqlExecObjectQuery(Of Integer)(lcquery, loConn, False).FirstOrDefault
+            liCounter = loDb.SqlExecObjectQuery(Of Integer)(lcquery, loConn, False).FirstOrDefault
 
-            If lccounter = 1 Then
+            If liCounter = 1 Then
                 lbrtn = True
             Else
                 lbrtn = False
@@ -149,14 +149,14 @@ Public Class BFM00305CLS
     End Function
 
     Protected Overrides Function R_Display(poEntity As BFM00305DTO) As BFM00305DTO
-        Dim R_Db As New R_Db()
+        Dim loDb As New R_Db()
         Dim lc_Stmt As String
         Dim conn As DbConnection
         Dim loEx As New R_Exception
         Dim loResult As New BFM00305DTO
 
         Try
-            conn = R_Db.GetConnection("")
+            conn = loDb.GetConnection("")
             lc_Stmt = String.Format("DECLARE @CPROPERTY_ID VARCHAR(20) = '{0}' " +
                                     "DECLARE @CFACILITY_CODE	VARCHAR(20) = '{1}' " +
                                     "DECLARE @CCULTURE_ID	VARCHAR(20) = '{2}' " +
@@ -164,11 +164,11 @@ Public Class BFM00305CLS
                                     EscapeSql(poEntity.CPROPERTY_ID), EscapeSql(poEntity.CFACILITY_CODE), EscapeSql(poEntity.CLANG_ID))
             ' Only the first row from the procedure is used. When no rule exists, the result
             ' is Nothing and no images are loaded.
-            loResult = R_Db.SqlExecObjectQuery(Of BFM00305DTO)(lc_Stmt, conn, False).FirstOrDefault
+            loResult = loDb.SqlExecObjectQuery(Of BFM00305DTO)(lc_Stmt, conn, False).FirstOrDefault
 
             If Not (loResult Is Nothing) Then
                 conn.Dispose()
-                conn = R_Db.GetConnection("")
+                conn = loDb.GetConnection("")
                 ' Images belong to the rule code the procedure returned, not to a code taken
                 ' from the request.
                 lc_Stmt = String.Format("SELECT CIMAGE_ID, ORULES_IMAGE, CSTORAGE_ID, CFILE_EXTENSION " +
@@ -178,7 +178,7 @@ Public Class BFM00305CLS
                         " AND CRULES_CODE = '{2}'",
                         EscapeSql(poEntity.CPROPERTY_ID), EscapeSql(poEntity.CFACILITY_CODE), EscapeSql(loResult.CRULES_CODE))
 
-                loResult.ORULE_IMAGES = R_Db.SqlExecObjectQuery(Of BFM00300ImageDTO)(lc_Stmt, conn, False)
+                loResult.ORULE_IMAGES = loDb.SqlExecObjectQuery(Of BFM00300ImageDTO)(lc_Stmt, conn, False)
             End If
         Catch ex As Exception
             loEx.Add(ex)
@@ -202,7 +202,7 @@ Public Class BFM00305CLS
     ''' written in one transaction that commits only when no step recorded an error.
     ''' </summary>
     Protected Overrides Sub R_Saving(poNewEntity As BFM00305DTO, poCRUDMode As R_Common.eCRUDMode)
-        Dim R_Db As New R_Db()
+        Dim loDb As New R_Db()
         Dim lc_Stmt As String
         Dim loConn As DbConnection
         Dim loCmd As DbCommand
@@ -211,25 +211,25 @@ Public Class BFM00305CLS
         Dim lcCRUDMode As String
         Dim loResLst As List(Of BFM00300ImageDTO)
         Dim loResult As BFM00300ImageDTO
-        Dim loResImage As StorageSetupDTO
+        Dim loStorageSetup As StorageSetupDTO
         Dim loRtnSave As R_SaveResult
         Dim loDelete As R_StorageCommon.R_DeleteParameter
         Dim loScope As System.Transactions.TransactionScope
 
-        loCmd = R_Db.GetCommand("", 0)
-        loParam = R_Db.GetParameter("")
+        loCmd = loDb.GetCommand("", 0)
+        loParam = loDb.GetParameter("")
 
         lcCRUDMode = ""
         loResLst = New List(Of BFM00300ImageDTO)
 
         Dim loDummy As New Resources_Dummy_Class
-        loResImage = New StorageSetupDTO
+        loStorageSetup = New StorageSetupDTO
 
         loRtnSave = New R_SaveResult
         loScope = New System.Transactions.TransactionScope
         Try
             'Set Connection 
-            loConn = R_Db.GetConnection("")
+            loConn = loDb.GetConnection("")
 
 
             With poNewEntity
@@ -239,7 +239,7 @@ Public Class BFM00305CLS
                     lcCRUDMode = "EDIT"
 
                     lc_Stmt = String.Format("SELECT CIMAGE_ID, ORULES_IMAGE, CFILE_EXTENSION, CSTORAGE_ID FROM BFM_FACILITY_RULES_IMAGE WHERE CPROPERTY_ID = '" + EscapeSql(poNewEntity.CPROPERTY_ID) + "' AND CFACILITY_CODE = '" + EscapeSql(poNewEntity.CFACILITY_CODE) + "' AND CRULES_CODE = '" + EscapeSql(poNewEntity.CRULES_CODE) + "' ")
-                    loResLst = R_Db.SqlExecObjectQuery(Of BFM00300ImageDTO)(lc_Stmt, loConn, False)
+                    loResLst = loDb.SqlExecObjectQuery(Of BFM00300ImageDTO)(lc_Stmt, loConn, False)
 
                     ' Runs only in edit mode. Every image row for the rule is deleted and then
                     ' rebuilt from ORULE_IMAGES, so the incoming list must hold the full set of
@@ -250,7 +250,7 @@ Public Class BFM00305CLS
                                             " AND CRULES_CODE = '{2}'",
                                             EscapeSql(.CPROPERTY_ID), EscapeSql(.CFACILITY_CODE), EscapeSql(.CRULES_CODE))
 
-                    R_Db.SqlExecNonQuery(lc_Stmt, loConn, False, 0)
+                    loDb.SqlExecNonQuery(lc_Stmt, loConn, False, 0)
                 End If
 
                 ' The procedure gets "ADD" or "EDIT" depending on the CRUD mode. Free-text
@@ -267,7 +267,7 @@ Public Class BFM00305CLS
                 ' A failure here is recorded but does not stop the image processing. All
                 ' collected errors are thrown together at the end, and nothing is committed.
                 Try
-                    R_Db.SqlExecNonQuery(loConn, loCmd, False)
+                    loDb.SqlExecNonQuery(loConn, loCmd, False)
                 Catch ex As Exception
                     loEx.Add(ex)
                 End Try
@@ -277,7 +277,7 @@ Public Class BFM00305CLS
                 lc_Stmt = String.Format("SELECT * " +
                                         "FROM STORAGE_DATA_SETUP " +
                                         "WHERE CCOMPANY_ID = '" + EscapeSql(poNewEntity.CPROPERTY_ID) + "' ")
-                loResImage = R_Db.SqlExecObjectQuery(Of StorageSetupDTO)(lc_Stmt, loConn, False).FirstOrDefault
+                loStorageSetup = loDb.SqlExecObjectQuery(Of StorageSetupDTO)(lc_Stmt, loConn, False).FirstOrDefault
 
 
                 If .ORULE_IMAGES IsNot Nothing Then
@@ -289,19 +289,19 @@ Public Class BFM00305CLS
                         Dim loAdd As R_StorageCommon.R_AddParameter
                         Dim loStorageType As R_StorageCommon.R_EStorageType
                         Dim loStorageProvider As R_StorageCommon.R_EProviderForCloudStorage
-                        If loResImage IsNot Nothing Then
+                        If loStorageSetup IsNot Nothing Then
                             ' Type "0" stores in the database and "1" in cloud storage. The
                             ' provider is only set for cloud, so for database it keeps the
                             ' enum's default value.
-                            If loResImage.CSTORAGE_TYPE = "0" Then
+                            If loStorageSetup.CSTORAGE_TYPE = "0" Then
                                 loStorageType = R_StorageCommon.R_EStorageType.Database
-                            ElseIf loResImage.CSTORAGE_TYPE = "1" Then
+                            ElseIf loStorageSetup.CSTORAGE_TYPE = "1" Then
                                 loStorageType = R_StorageCommon.R_EStorageType.CloudStorage
                                 ' The match ignores case and surrounding spaces, so " Azure "
                                 ' counts as azure.
-                                If loResImage.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("azure") = True Then
+                                If loStorageSetup.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("azure") = True Then
                                     loStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.Azure
-                                ElseIf loResImage.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("google") = True Then
+                                ElseIf loStorageSetup.CSTORAGE_PROVIDER_ID.ToLower.Trim.Equals("google") = True Then
                                     loStorageProvider = R_StorageCommon.R_EProviderForCloudStorage.GCS
                                 Else
                                     ' Any other provider ends the loop. Files already
@@ -373,7 +373,7 @@ Public Class BFM00305CLS
                         loCmd.Parameters.Clear()
                         loCmd.CommandText = lc_Stmt
 
-                        loParam = R_Db.GetParameter("")
+                        loParam = loDb.GetParameter("")
                         With loParam
                             .ParameterName = "@OIMAGE"
                             .DbType = DbType.Binary
@@ -384,7 +384,7 @@ Public Class BFM00305CLS
                         ' An insert failure for one image is recorded and the loop moves on to
                         ' the next image.
                         Try
-                            R_Db.SqlExecNonQuery(loConn, loCmd, False)
+                            loDb.SqlExecNonQuery(loConn, loCmd, False)
                         Catch ex As Exception
                             loEx.Add(ex)
                         End Try
