@@ -217,15 +217,12 @@ Public Class BFM00305CLS
         Dim loScope As System.Transactions.TransactionScope
 
         loCmd = loDb.GetCommand("", 0)
-        loParam = loDb.GetParameter("")
 
         lcCRUDMode = ""
         loResLst = New List(Of BFM00300ImageDTO)
 
         Dim loDummy As New Resources_Dummy_Class
-        loStorageSetup = New StorageSetupDTO
 
-        loRtnSave = New R_SaveResult
         loScope = New System.Transactions.TransactionScope
         Try
             'Set Connection 
@@ -339,7 +336,7 @@ Public Class BFM00305CLS
                                 ' Drops the first character of the stored extension, so ".png"
                                 ' becomes "png". A blank or missing extension gives an empty
                                 ' string.
-                                .FileExtension = If(String.IsNullOrWhiteSpace(loResult.CFILE_EXTENSION) = False, Microsoft.VisualBasic.Right(loResult.CFILE_EXTENSION, loResult.CFILE_EXTENSION.Count - 1), "")
+                                .FileExtension = If(String.IsNullOrWhiteSpace(loResult.CFILE_EXTENSION) = False, Microsoft.VisualBasic.Right(loResult.CFILE_EXTENSION, loResult.CFILE_EXTENSION.Length - 1), "")
 
                             End With
 
@@ -353,8 +350,6 @@ Public Class BFM00305CLS
 
 
                         loConn.Open()
-
-                        loCmd.Parameters.Clear()
 
                         ' The same user fills both the create and update columns. The row
                         ' keeps the image bytes and also the storage id returned by AddFile.
@@ -436,7 +431,7 @@ Public Class BFM00305CLS
             loScope.Dispose()
         End Try
 
-        If loEx.Haserror Then
+        If loEx.HasError Then
             loEx.ThrowExceptionIfErrors()
         End If
     End Sub
